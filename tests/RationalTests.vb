@@ -39,6 +39,7 @@ Public Class RationalTests
         Assert.Equal(Double.PositiveInfinity, (R(1.0E+308) * R(10)).ToDouble())
         Assert.Equal(Double.NegativeInfinity, (R(-1.0E+308) * R(10)).ToDouble())
         Assert.Equal(1.0E-300 * 1.0E-10, (R(1.0E-300) * R(1.0E-10)).ToDouble())
+        Assert.Equal(Double.Epsilon, (R(Double.Epsilon) * (R(0.5) + R(Math.ScaleB(1, -60)))).ToDouble())
         Assert.Equal(0.0, (R(1.0E-308) / R(1.0E+100)).ToDouble())
     End Sub
 
