@@ -18,7 +18,7 @@ Public Class Rational
         If ex = 0 Then ex = 1 Else mant += BigInteger.One << 52
         If bits < 0 Then mant = -mant
         ex -= 1075
-        num = If(ex > 0, mant << ex, mant)
+        num = mant << Math.Max(ex, 0)
         den = BigInteger.One << Math.Max(-ex, 0)
         Reduce()
     End Sub
