@@ -109,11 +109,11 @@ Friend Module Program
             Throw New System.Exception("Error, difference not acceptable ")
         End If
         ' Both results go through en-US strings and back, so the parsed values don't depend on the
-        ' current culture.
+        ' current culture, and are held to the same tolerances.
         db1 = Double.Parse(sPrCalcTest, us)
         db2 = Double.Parse(sPrTest, us)
         db = Math.Abs((db1 - db2) / db1)
-        If db > 1.0E-14 AndAlso db1 <> 0 Then
+        If db > If(sOperator = "^", 0.000000000001, 0.0000000000001) AndAlso db1 <> 0 Then
             Throw New System.Exception("Error, difference not acceptable ")
         End If
     End Sub

@@ -15,6 +15,9 @@ Public Class RationalTests
         Dim text = out.ToString()
         Assert.Contains("10000 iterations:", text)
         Assert.Contains("'Rational' type average:", text)
+        ' A power within its 1e-12 tolerance passes the check.
+        Dim check = GetType(Rational).Assembly.GetType("Rational.Program").GetMethod("Check")
+        check.Invoke(Nothing, {2.0, 1.0, R(2.000000000001), R(1), "^"})
     End Sub
 
     <Fact>
