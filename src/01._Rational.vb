@@ -75,6 +75,7 @@ Public Class Rational
     ' v ^ f for a fixed-point v (P binary digits) and 0 <= f < 1: the product of the repeated
     ' square roots of v that the first 64 binary digits of f select.
     Private Shared Function Root(v As BigInteger, f As Rational) As BigInteger
+        If v.IsZero Then Return v
         Dim digits = (f.num << 64) / f.den
         Dim r = BigInteger.One << P
         For i = 63 To 0 Step -1

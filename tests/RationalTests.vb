@@ -52,6 +52,7 @@ Public Class RationalTests
         Assert.Equal(0.0016, (R(5) ^ R(-4)).ToDouble())
         Assert.Equal(Math.Pow(0.5, 1070), (R(0.5) ^ R(1070)).ToDouble())
         Assert.Equal(Math.Sqrt(2), (R(2) ^ R(0.5)).ToDouble())
+        Assert.Equal(0.0, (R(0) ^ R(0.5)).ToDouble())
         Assert.Equal(1 / Math.Sqrt(1.0E+30), (R(1.0E+30) ^ R(-0.5)).ToDouble(), 1.0E-15 / 1.0E+15)
     End Sub
 End Class
