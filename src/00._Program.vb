@@ -71,7 +71,6 @@ Friend Module Program
 
     Sub Check(db1 As Double, db2 As Double, pr1 As Rational, pr2 As Rational, sOperator As String)
         Dim dbr1, dbr2 As Double
-        Dim sTest As String = ""
         Dim sPrTest As String = ""
         Dim sPrCalcTest As String = ""
         tdb = Now.Ticks
@@ -99,8 +98,8 @@ Friend Module Program
         ' This is the relative error. If both results are zero it is NaN, and NaN fails every ">"
         ' test, so no exception is thrown.
         db = Math.Abs((dbr1 - dbr2) / dbr1)
-        Console.Write(sOperator & " " & sPrCalcTest & " " & sTest & " " & sPrTest & "")
-        Console.WriteLine("" & db.ToString(us))
+        Console.Write(sOperator & " " & sPrCalcTest & "  " & sPrTest)
+        Console.WriteLine(db.ToString(us))
         ' Powers get 1e-12 and the other operators 1e-13.
         If sOperator <> "^" AndAlso db > 0.0000000000001 Then
             Throw New System.Exception("Error, difference not acceptable ")
